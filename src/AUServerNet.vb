@@ -725,11 +725,11 @@ Public Class AUServerNet
     Private Function RevertOrgName(ByVal InNewFileName As String)
         Dim RetName As String
         Dim lSearchPos As Integer
-        ' Keeps everything before the first occurrence of ServiceName. Returns an empty string
-        ' when ServiceName is not found.
+        ' Keeps everything before the dot that NewName put ahead of ServiceName. Returns an empty
+        ' string when ServiceName is not found.
         lSearchPos = InStr(InNewFileName, ServiceName)
         If lSearchPos > 0 Then
-            RetName = Mid(InNewFileName, 1, lSearchPos - 1)
+            RetName = Mid(InNewFileName, 1, lSearchPos - 2)
         Else
             RetName = ""
         End If
@@ -817,6 +817,8 @@ Public Class AUServerNet
                     reader = command.ExecuteReader()
                     If reader.HasRows Then
                         reader.Read()
+                        ' SqlClient fills the return value only once the reader is closed.
+                        reader.Close()
                         rtn_value = command.Parameters("RETURN_VALUE").Value
                     End If
                 Catch ex As Exception
