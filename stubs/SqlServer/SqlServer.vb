@@ -15,7 +15,7 @@ Module SqlServer
     ' SQL_Latin1_General_CP1_CI_AS. SqlClient needs a collation to send string parameters.
     Private ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
     Private Const PacketSize As Integer = 4096
-    Private Const DoneMore As UShort = 1, DoneError As UShort = 2, DoneCount As UShort = &H10, DoneAttn As UShort = &H20
+    Private Const DoneMore As UShort = 1, DoneError As UShort = 2, DoneCount As UShort = &H10
     Private Const TokenDone As Byte = &HFD, TokenDoneProc As Byte = &HFE, TokenDoneInProc As Byte = &HFF
     Private PgConnectionString As String
 
@@ -52,7 +52,6 @@ Module SqlServer
                                 Dim sql As String = Encoding.Unicode.GetString(message, start, message.Length - start)
                                 Run(New NpgsqlCommand(TopToLimit(sql), pg), reply, TokenDone)
                             Case &H3 : RunRpc(pg, message, reply)
-                            Case &H6 : reply.Done(TokenDone, DoneAttn, 0)
                         End Select
                         reply.Send(stream)
                     Loop
@@ -124,7 +123,7 @@ Module SqlServer
         Return """" & name.Replace("""", """""") & """"
     End Function
 
-    ' One parameter's TYPE_INFO and value: NVARCHAR (PLP when its length is 0xFFFF), INTN or NULL.
+    ' One parameter's TYPE_INFO and value: NVARCHAR (PLP when its length is 0xFFFF) or INTN, either may be NULL.
     Private Function ReadValue(ByVal m As Byte(), ByRef pos As Integer) As Object
         Select Case m(pos)
             Case &HE7
@@ -158,9 +157,6 @@ Module SqlServer
                     Case 4 : Return BitConverter.ToInt32(m, pos - 4)
                     Case Else : Return BitConverter.ToInt64(m, pos - 8)
                 End Select
-            Case &H1F
-                pos += 1
-                Return Nothing
         End Select
         Throw New NotSupportedException("TDS type " & m(pos))
     End Function
