@@ -24,7 +24,7 @@ create table interface_manual_workspace_msg (userid text collate ci, file_name t
 create table msg_center (userid text, msg text, ref text, maker text, msg_time timestamp default now());
 
 create function client_interface_get() returns table (client text) language sql as $$
-    select c.client from client_interface c where c.interface_on $$;
+    select c.client from client_interface c where c.interface_on order by c.client $$;
 
 create function client_parameter_tbl_get(client text, customer text, reference text, param_code text)
     returns table (param_value text) language sql as $$

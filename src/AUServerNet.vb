@@ -226,12 +226,14 @@ Public Class AUServerNet
         commdand.CommandType = CommandType.Text
         commdand.CommandTimeout = 0
 
+        Dim readeradmin As SqlDataReader = Nothing
         Try
-            Dim readeradmin As SqlDataReader = commdand.ExecuteReader()
+            readeradmin = commdand.ExecuteReader()
             readeradmin.Read()
             interval_upload = Val(readeradmin("cfg_value").ToString)
             readeradmin.Close()
         Catch ex As Exception
+            If readeradmin IsNot Nothing Then readeradmin.Close()
             Dim l_msg As String = "Error in reading cfg_value - Timer2_Elapsed -- " & ex.Message
             Call Write_Msg_Center("UPLOAD", l_msg)
         End Try
@@ -249,8 +251,11 @@ Public Class AUServerNet
             ' The timer is stopped during the pass so Elapsed, raised on pool threads, does not
             ' start a second overlapping pass.
             Timer2.Enabled = False
-            Call RunUpload()
-            Timer2.Enabled = True
+            Try
+                Call RunUpload()
+            Finally
+                Timer2.Enabled = True
+            End Try
         Else
             NextRun = Now
             NextRun = NextRun.AddMinutes(interval_upload)
@@ -386,6 +391,8 @@ Public Class AUServerNet
                     Trace("6.220 - after execute reader")
                     FileNamePattern = reader("param_value").ToString
                     Trace("6.221 - after reading FileNamePattern and pattern is :" & FileNamePattern)
+                Else
+                    FileNamePattern = ""
                 End If
                 reader.Close()
                 Trace("6.222 - after close")
@@ -904,6 +911,7 @@ Public Class AUServerNet
     ''' </summary>
     Private Function Init_Dir() As Long
         Dim sSubName As String
+        On Error Resume Next
 
         Trace("6.20 - b4 checking ERROR and UPLOADED folder")
         sSubName = "Init_Dir"

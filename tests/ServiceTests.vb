@@ -109,6 +109,32 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub MinuteTickGoesOnAfterAPassLosesTheDatabase()
+        Db("create or replace function slow_upload(file_name text, maker text, rtn_msg text) returns void language sql as 'select pg_sleep(60)'")
+        Db("update system_config set cfg_value = '0' where cfg_code = 'INTERVAL_UPLOAD'")
+        AddClient("C1", "FTP_IMPORT", Import, "ORDER_UPLOAD", "slow_upload")
+        Service.StartService()
+        Service.Timer2.Interval = 300
+        File.WriteAllText(Path.Combine(Import, "PCK1.CSV"), "A,B")
+        Using held As New SqlConnection("Server=127.0.0.1,1433;Database=au;user id=sa;password=x;Pooling=false")
+            held.Open()
+            WaitFor(Function() Db("select count(*) from pg_stat_activity where query like '%slow_upload%' and pid <> pg_backend_pid()") = "1")
+            Db("update system_config set cfg_value = '60' where cfg_code = 'INTERVAL_UPLOAD'")
+            SqlConnection.ClearAllPools()
+            ' The pass loses its connection and can't open another until the database is back.
+            Try
+                Call New SqlCommand("alter role postgres nologin; select count(pg_terminate_backend(pid)) from pg_stat_activity " &
+                                    "where datname = 'au' and pid <> pg_backend_pid()", held).ExecuteScalar()
+                Threading.Thread.Sleep(2000)
+            Finally
+                Call New SqlCommand("alter role postgres login", held).ExecuteNonQuery()
+            End Try
+        End Using
+        Db("update last_number_counter set create_date = 'old'")
+        WaitFor(Function() Db("select create_date from last_number_counter where doc_type = 'AUServerNet03'") <> "old")
+    End Sub
+
+    <Fact>
     Public Sub HeartbeatInsertsOneRowThenUpdatesIt()
         Service.StartService()
         Service.Heartbeat()
@@ -120,18 +146,29 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub PassFallsBackToDataFolderAndPatternAndPassesOverEmptyOrMissingFolders()
+    Public Sub PassFallsBackToDataFolderAndPatternAndPassesOverEmptyMissingOrUnusableFolders()
         Dim data As String = "/tmp/auservernet/app/Data"
         Directory.CreateDirectory(data)
         File.WriteAllText(Path.Combine(data, "PCK1.CSV"), "A,B")
         File.WriteAllText(Path.Combine(data, "OTHER.TXT"), "A,B")
+        For Each folder As String In {"orders", "unusable"}
+            Directory.CreateDirectory(Root & folder)
+            File.WriteAllText(Path.Combine(Root & folder, "PCK2.CSV"), "A,B")
+        Next
+        File.WriteAllText(Path.Combine(Root & "orders", "ORD2.TXT"), "A,B")
+        File.WriteAllText(Path.Combine(Root & "unusable", "UPLOADED"), "")
         AddClient("C1", "FTP_IMPORT", "", "FILENAME_PATTERN", "")
         AddClient("C2", "FTP_IMPORT", Import)
         AddClient("C3", "FTP_IMPORT", Root & "missing")
+        AddClient("C4", "FTP_IMPORT", Root & "unusable")
+        AddClient("C5", "FTP_IMPORT", Root & "orders", "FILENAME_PATTERN", "ORD*.TXT")
+        AddClient("C6", "FTP_IMPORT", Root & "orders")
         Service.StartService()
         Assert.True(File.Exists(Path.Combine(data, "UPLOADED", "PCK1.CSV")))
         Assert.True(File.Exists(Path.Combine(data, "OTHER.TXT")))
         Assert.False(Directory.Exists(Path.Combine(Import, "UPLOADED")))
+        Assert.True(File.Exists(Path.Combine(Root & "unusable", "PCK2.CSV")))
+        Assert.True(File.Exists(Path.Combine(Root & "orders", "UPLOADED", "PCK2.CSV")))
         Assert.Equal("", Db("select string_agg(msg, ' | ') from msg_center"))
     End Sub
 
