@@ -18,8 +18,8 @@ Public Class AUServerNet
     Private sClient As String
     Private FileNamePattern As String
     Private CommandLine As String
-    Private Old_Timer1_Value As Long
-    Private New_Timer1_Value As Long
+    Private Old_Interval_Upload As Long
+    Private New_Interval_Upload As Long
     Private NextRun As Date
     Private sServiceName As String
     Private OnlyServiceName As String
@@ -88,7 +88,7 @@ Public Class AUServerNet
     ''' <summary>
     ''' Writes only when the "AUServer Debug" registry value is non-empty. Write errors are ignored.
     ''' </summary>
-    Private Sub Trace(ByVal CommandLine As String)
+    Private Sub Trace(ByVal LogMsg As String)
 
         If sDebug = "" Then
             Exit Sub
@@ -100,7 +100,7 @@ Public Class AUServerNet
         Dim f As StreamWriter
         Try
             f = My.Computer.FileSystem.OpenTextFileWriter(TraceFile, True)
-            f.WriteLine(Now & " -- " & CommandLine)
+            f.WriteLine(Now & " -- " & LogMsg)
             f.Close()
         Catch e As Exception
 
@@ -120,29 +120,29 @@ Public Class AUServerNet
         Dim SelectSQL As String
         Dim registry_key As String
         Dim interval_upload As Long
-        Dim Part1 As String
-        Dim Part2 As String
+        Dim KeyPath As String
+        Dim DebugKeyPath As String
 
         sServiceName = Me.ServiceName
         OnlyServiceName = "AUServerNet"
 
         Try
-            Part1 = "HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\" & sServiceName
+            KeyPath = "HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\" & sServiceName
             ' The service's Description value names the registry subkey that holds paths, debug
             ' settings and database connection values.
-            WMSRegistryKey = My.Computer.Registry.GetValue(Part1, "Description", Nothing)
+            WMSRegistryKey = My.Computer.Registry.GetValue(KeyPath, "Description", Nothing)
             ' Without a Description value on the service key, OnStart returns here. No connection
             ' is made and the timer is never enabled, so the service stays idle.
             If WMSRegistryKey = "" Then
                 Exit Sub
             End If
 
-            Part1 = "HKEY_LOCAL_MACHINE\SOFTWARE\CysaZo Solutions\" & WMSRegistryKey & "\Application Paths"
-            Dim ApplicationPaths As String = My.Computer.Registry.GetValue(Part1, "Data", Nothing)
-            Part2 = "HKEY_LOCAL_MACHINE\SOFTWARE\CysaZo Solutions\" & WMSRegistryKey & "\Debug"
-            sDebug = My.Computer.Registry.GetValue(Part2, "AUServer Debug", Nothing)
+            KeyPath = "HKEY_LOCAL_MACHINE\SOFTWARE\CysaZo Solutions\" & WMSRegistryKey & "\Application Paths"
+            Dim ApplicationPaths As String = My.Computer.Registry.GetValue(KeyPath, "Data", Nothing)
+            DebugKeyPath = "HKEY_LOCAL_MACHINE\SOFTWARE\CysaZo Solutions\" & WMSRegistryKey & "\Debug"
+            sDebug = My.Computer.Registry.GetValue(DebugKeyPath, "AUServer Debug", Nothing)
             DefaultDataDir = ApplicationPaths & "\Data"
-            sDebugLogPath = My.Computer.Registry.GetValue(Part2, "AUServer LogPath", Nothing)
+            sDebugLogPath = My.Computer.Registry.GetValue(DebugKeyPath, "AUServer LogPath", Nothing)
             ' The debug log folder defaults to a fixed temp path and is created when missing.
             If sDebugLogPath = "" Or sDebugLogPath Is Nothing Then
                 sDebugLogPath = "C:\Windows\temp\AUServer"
@@ -192,7 +192,7 @@ Public Class AUServerNet
             End
         End Try
 
-        Old_Timer1_Value = interval_upload
+        Old_Interval_Upload = interval_upload
         NextRun = Now
         NextRun = NextRun.AddMinutes(interval_upload)
 
@@ -222,18 +222,18 @@ Public Class AUServerNet
         End If
 
         Dim interval_upload As Long
-        Dim commdand As New SqlCommand("SELECT top 1 * FROM SYSTEM_CONFIG WHERE CFG_CODE = 'INTERVAL_UPLOAD'", connection)
-        commdand.CommandType = CommandType.Text
-        commdand.CommandTimeout = 0
+        Dim command As New SqlCommand("SELECT top 1 * FROM SYSTEM_CONFIG WHERE CFG_CODE = 'INTERVAL_UPLOAD'", connection)
+        command.CommandType = CommandType.Text
+        command.CommandTimeout = 0
 
-        Dim readeradmin As SqlDataReader = Nothing
+        Dim ConfigReader As SqlDataReader = Nothing
         Try
-            readeradmin = commdand.ExecuteReader()
-            readeradmin.Read()
-            interval_upload = Val(readeradmin("cfg_value").ToString)
-            readeradmin.Close()
+            ConfigReader = command.ExecuteReader()
+            ConfigReader.Read()
+            interval_upload = Val(ConfigReader("cfg_value").ToString)
+            ConfigReader.Close()
         Catch ex As Exception
-            If readeradmin IsNot Nothing Then readeradmin.Close()
+            If ConfigReader IsNot Nothing Then ConfigReader.Close()
             Dim l_msg As String = "Error in reading cfg_value - Timer2_Elapsed -- " & ex.Message
             Call Write_Msg_Center("UPLOAD", l_msg)
         End Try
@@ -243,11 +243,11 @@ Public Class AUServerNet
         ' When the interval is unchanged, the upload runs only once NextRun has passed. A changed
         ' interval reschedules from now without running. For example, with a 5-minute interval
         ' started at 10:00 (NextRun 10:05), a change to 10 at 10:02 moves NextRun to 10:12.
-        If Old_Timer1_Value = interval_upload Then
+        If Old_Interval_Upload = interval_upload Then
             If Now < NextRun Then Exit Sub
             ' NextRun advances from the previous due time, not from now. If a pass overruns, the
             ' next one can be due on the following tick.
-            NextRun = NextRun.AddMinutes(Old_Timer1_Value)
+            NextRun = NextRun.AddMinutes(Old_Interval_Upload)
             ' The timer is stopped during the pass so Elapsed, raised on pool threads, does not
             ' start a second overlapping pass.
             Timer2.Enabled = False
@@ -259,7 +259,7 @@ Public Class AUServerNet
         Else
             NextRun = Now
             NextRun = NextRun.AddMinutes(interval_upload)
-            Old_Timer1_Value = interval_upload
+            Old_Interval_Upload = interval_upload
         End If
 
     End Sub
