@@ -667,12 +667,11 @@ Public Class AUServerNet
                         End Try
                         Trace("16")
                     Else
-                        Dim filterName As String = OrderUploadProcedure
                         Try
                             command.Parameters.Clear()
                             ' The procedure name comes straight from the client parameter value.
                             ' It must accept @file_name, @maker and @rtn_msg.
-                            command.CommandText = filterName
+                            command.CommandText = OrderUploadProcedure
                             command.CommandType = CommandType.StoredProcedure
                             command.Parameters.AddWithValue("@file_name", InFile)
                             command.Parameters.AddWithValue("@maker", sUserID)
